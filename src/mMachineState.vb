@@ -108,9 +108,9 @@ Friend Module mMachineState
                     End If
 
                     'Set VCI no conected
-                    If iCountMessage >= 10 Then
+                    If iCountMessage >= iCount Then
 
-                        ' After 10 or more unanswered messages the link counts as lost and
+                        ' After iCount or more unanswered messages the link counts as lost and
                         ' restarts from INIT_COMM. Replies reset iCountMessage to 0.
                         bConnected = False
                         sStateCOMM = "INIT_COMM"
@@ -147,9 +147,8 @@ Err_Release:
 
         On Error GoTo Err_Release
 
-        ' OpenOrCreate keeps an existing file and writes from its start, so any older text beyond
-        ' the new log remains after it.
-        fs = File.Open(PathFile, FileMode.OpenOrCreate, FileAccess.Write)
+        ' Create empties an existing file, so each connection's log starts clean.
+        fs = File.Open(PathFile, FileMode.Create, FileAccess.Write)
         sr = New StreamWriter(fs)
 
         sr.WriteLine("******************************************************************************************")
