@@ -96,13 +96,10 @@ Module mMessageTx
         iFrame.AddRange({iDA, iMasAdd Or &H80, &H5D})
         iFrame.AddRange(iDataUnit)
 
-        For Each iByte In iFrame
-            iFCS = iFCS + iByte
-        Next
-
         sBufferTx = "68 " & HexByte(iFrame.Count) & " " & HexByte(iFrame.Count) & " 68"
 
         For Each iByte In iFrame
+            iFCS = iFCS + iByte
             sBufferTx = sBufferTx & " " & HexByte(iByte)
         Next
 

@@ -11,7 +11,7 @@ Public Class StandIn
     Private ReadOnly oProcess As Process
     Private ReadOnly sLines As New List(Of String)
 
-    Public Sub New(Optional ByVal sArguments As String = "")
+    Public Sub New()
 
         Dim sDir As String = AppDomain.CurrentDomain.BaseDirectory
 
@@ -19,7 +19,7 @@ Public Class StandIn
             sDir = Path.GetDirectoryName(sDir.TrimEnd(Path.DirectorySeparatorChar))
         End While
 
-        Dim oInfo As New ProcessStartInfo("python3", Path.Combine(sDir, "stubs", "vci_standin.py") & " " & Link & " " & sArguments)
+        Dim oInfo As New ProcessStartInfo("python3", Path.Combine(sDir, "stubs", "vci_standin.py") & " " & Link)
         oInfo.UseShellExecute = False
         oInfo.RedirectStandardOutput = True
         oProcess = Process.Start(oInfo)
