@@ -166,7 +166,10 @@ Public Class cInterface
     Private Sub CloseLink()
 
         o_SerialPort.ClosePort()
-        sr.Close()
+
+        If Not sr Is Nothing Then
+            sr.Close()
+        End If
 
     End Sub
 

@@ -147,7 +147,10 @@ Err_Release:
 
         On Error GoTo Err_Release
 
-        ' Create empties an existing file, so each connection's log starts clean.
+        ' Create empties an existing file, so each connection's log starts clean. A log that cannot
+        ' be opened is skipped, and the port is still opened.
+        On Error Resume Next
+
         fs = File.Open(PathFile, FileMode.Create, FileAccess.Write)
         sr = New StreamWriter(fs)
 
@@ -155,6 +158,8 @@ Err_Release:
         sr.WriteLine("Port: " & sSerialPort & "   - Device Address: " & iDevAdd)
         sr.WriteLine("******************************************************************************************")
         sr.Flush()
+
+        On Error GoTo Err_Release
 
         ' iMasAdd takes the number before padding, e.g. "5" gives 5, and sMasterAdd then becomes
         ' "05".

@@ -56,7 +56,7 @@ Erro:
         ElseIf sTypeMess = "SD1" Then
             iMaxLimitToStop = 6
         ElseIf sTypeMess = "SD4" Then
-            iMaxLimitToStop = 4
+            iMaxLimitToStop = 3
         End If
 
         'Stop to get message

@@ -133,6 +133,26 @@ Public Class cInterfaceTests
     End Sub
 
     <Fact>
+    Public Sub Connect_LogThatCannotOpen_StillConnects()
+
+        Dim sLog As String = Path.Combine(App_Path(), "VPWComm.log")
+        File.Delete(sLog)
+        Directory.CreateDirectory(sLog)
+
+        Try
+            Using oStandIn As New StandIn()
+
+                Assert.True(oInterface.Connect(oStandIn.Link, 5, "2", 300, "1"))
+                oInterface.Disconnect()
+
+            End Using
+        Finally
+            Directory.Delete(sLog)
+        End Try
+
+    End Sub
+
+    <Fact>
     Public Sub Connect_PortThatCannotOpen_ReturnsFalse()
 
         Assert.False(oInterface.Connect(Path.Combine(Path.GetTempPath(), "vpwcomm-none"), 5, "2", 300, "1"))
