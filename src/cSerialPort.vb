@@ -64,7 +64,7 @@ Friend Class cSerialPort
             If oPort.BytesToRead = 0 Then
                 Thread.Sleep(1)
             Else
-                BuildMessage(Right("0" & Hex(oPort.ReadByte()), 2))
+                BuildMessage(HexByte(oPort.ReadByte()))
             End If
 
         End While

@@ -113,7 +113,7 @@ Module mMessageTx
 
     End Sub
 
-    Private Function HexByte(ByVal iByte As Integer) As String
+    Public Function HexByte(ByVal iByte As Integer) As String
 
         HexByte = Right("0" & Hex(iByte), 2)
 
