@@ -72,28 +72,16 @@ Public Class cInterfaceTests
     End Sub
 
     <Fact>
-    Public Sub ChangeAddress_RightIdent_DeviceAnswersAtNewAddress()
-
-        Using oStandIn As New StandIn()
-
-            Assert.True(oInterface.Connect(oStandIn.Link, 5, "2", 300, "1"))
-            Assert.True(oInterface.ChangeAddress("9", "80", "5A"))
-            oInterface.Disconnect()
-
-            Assert.True(oInterface.Connect(oStandIn.Link, 9, "2", 300, "1"))
-            oInterface.Disconnect()
-
-        End Using
-
-    End Sub
-
-    <Fact>
-    Public Sub ChangeAddress_WrongIdent_Fails()
+    Public Sub ChangeAddress_WrongIdentFails_RightIdentMovesTheDevice()
 
         Using oStandIn As New StandIn()
 
             Assert.True(oInterface.Connect(oStandIn.Link, 5, "2", 300, "1"))
             Assert.False(oInterface.ChangeAddress("9", "80", "5B"))
+            Assert.True(oInterface.ChangeAddress("9", "80", "5A"))
+            oInterface.Disconnect()
+
+            Assert.True(oInterface.Connect(oStandIn.Link, 9, "2", 300, "1"))
             oInterface.Disconnect()
 
         End Using
