@@ -155,10 +155,8 @@ Err_Release:
                     ' "82".
                     Case Hex(iMasAdd Or 128)  'Receive DA
 
-                        Dim sIndexAux As String
-                        Dim xAux As Integer
-                        Dim xAux_Aux As String
-                        Dim xSlotRelAux As Integer
+                        Dim iIndexRx As Integer
+                        Dim iSlotRelRx As Integer
 
                         iCountMessage = 0
 
@@ -191,18 +189,15 @@ Err_Release:
 
                                 'Collect slot and rel answered to check if answer is valid
 
-                                sIndexAux = "&H" + sByteDATA_UNIT(4)
                                 ' The test above reads as ("5E" and reading) or ("5F" and
                                 ' writing), because And binds tighter than Or. A "&H" string
                                 ' assigned to an Integer converts as hex, e.g. "&H1F" gives 31.
-                                xAux = sIndexAux
-
-                                xAux_Aux = "&H" + sByteDATA_UNIT(3)
-                                xSlotRelAux = xAux_Aux
+                                iIndexRx = "&H" + sByteDATA_UNIT(4)
+                                iSlotRelRx = "&H" + sByteDATA_UNIT(3)
 
                                 ' On an index or slot mismatch the flags stay set and the state is
                                 ' READ_WRITE, so the request is sent again.
-                                If xAux = sIndex And xSlotRelAux = sSlotRel Then
+                                If iIndexRx = sIndex And iSlotRelRx = sSlotRel Then
 
                                     If sByteDATA_UNIT(2) = "5E" Then
 
