@@ -72,14 +72,9 @@ Erro:
 
     Private Sub BuildMessage_SD2(ByVal sByteRx As String)
         On Error GoTo Erro
-        Dim sLengthFrame As String
         If iCounter = 1 Then
-            If sByteRx = "15" Then
-                sLengthFrame = ""
-            End If
             If sByteRx <> "FF" Then
-                sLengthFrame = "&H" & (sByteRx)
-                iLengthFrame = CInt(sLengthFrame)
+                iLengthFrame = CInt("&H" & sByteRx)
                 iLengthFrame = iLengthFrame + 6
             End If
         End If
@@ -114,11 +109,8 @@ Erro:
     Private Sub DecodeMessage(ByVal sBufferRx As String)
         On Error GoTo Erro
         On Error Resume Next
-        Dim sMessageDA As String
-        Dim sMessageSA As String
         Dim iBufferRxLength As Integer
         Dim iLengthOfDataUnit As Integer
-        Dim sByteLengthOfDataUnit As String
         Dim sptr As Integer
 
         sByteDSAP = ""
@@ -144,9 +136,6 @@ Erro:
             sByteFC = Mid(sBufferRx, 10, 2)
             sByteFCS = Mid(sBufferRx, 13, 2)
             sByteED = Mid(sBufferRx, 16, 2)
-
-            sMessageDA = sByteDA
-            sMessageSA = sByteSA
         ElseIf sByteSD = "SD2" Then
             sByteLE = Mid(sBufferRx, 4, 2)
             sByteLER = Mid(sBufferRx, 7, 2)
@@ -155,8 +144,7 @@ Erro:
             sByteFC = Mid(sBufferRx, 19, 2)
             sByteDSAP = Mid(sBufferRx, 22, 2)
             sByteSSAP = Mid(sBufferRx, 25, 2)
-            sByteLengthOfDataUnit = "&H" & (Mid(sBufferRx, 4, 2))
-            iLengthOfDataUnit = CInt(sByteLengthOfDataUnit)
+            iLengthOfDataUnit = CInt("&H" & Mid(sBufferRx, 4, 2))
             iLengthOfDataUnit = iLengthOfDataUnit - 3
             sptr = 22
 
@@ -169,9 +157,6 @@ Erro:
 
             sByteFCS = Mid(sBufferRx, sptr, 2)
             sByteED = Mid(sBufferRx, sptr + 3, 2)
-            'These are the ones to check
-            sMessageDA = sByteDSAP
-            sMessageSA = sByteSSAP
 
         ElseIf sByteSD = "SD3" Then
             sByteDA = Mid(sBufferRx, 4, 2)
@@ -179,17 +164,11 @@ Erro:
             sByteFC = Mid(sBufferRx, 10, 2)
             sByteFCS = Mid(sBufferRx, 16, 2)
             sByteED = Mid(sBufferRx, 19, 2)
-
-            sMessageDA = sByteDA
-            sMessageSA = sByteSA
         ElseIf sByteSD = "SD4" Then
             sByteDA = Mid(sBufferRx, 4, 2)
             sByteSA = Mid(sBufferRx, 7, 2)
             sByteFCS = Mid(sBufferRx, 10, 2)
             sByteED = Mid(sBufferRx, 13, 2)
-
-            sMessageDA = sByteDA
-            sMessageSA = sByteSA
 
         ElseIf sByteSD = "SC" Then
             sByteFCS = Mid(sBufferRx, 4, 2)
@@ -206,7 +185,7 @@ Erro:
                 End If
             End If
         End If
-        Call VPWComm.mCommunication.ControlDevResponse()
+        Call ControlDevResponse()
         Exit Sub
 Erro:
     End Sub
@@ -217,7 +196,7 @@ Erro:
         Dim iLengthOfDataUnit As Integer
         Dim sData As String = ""
 
-        iLengthOfDataUnit = CInt(Int("&H" & sByteDATA_UNIT(5)))
+        iLengthOfDataUnit = CInt("&H" & sByteDATA_UNIT(5))
         'Radio takes the first bytes out from the data unit.Only the value
         'from 6th position until the length of the data unit will be shown.
         For iBufferRxLength = 1 To iLengthOfDataUnit
@@ -238,7 +217,7 @@ Erro:
         Dim iLengthOfDataUnit As Integer
         Dim sLiveList As String = ""
 
-        iLengthOfDataUnit = CInt(Int("&H" & sByteLE))
+        iLengthOfDataUnit = CInt("&H" & sByteLE)
         For iBufferRxLength = 1 To iLengthOfDataUnit - 3
             If sLiveList = "" Then
                 sLiveList = sLiveList & sByteDATA_UNIT(iBufferRxLength - 1)
