@@ -145,8 +145,6 @@ Err_Release:
 
     Private Sub InitVariables()
 
-        On Error GoTo Err_Release
-
         ' Create empties an existing file, so each connection's log starts clean. A log that cannot
         ' be opened is skipped, and the port is still opened.
         On Error Resume Next
